@@ -2,7 +2,7 @@ Imports System.IO
 Imports Microsoft.Synchronization
 Imports Microsoft.Synchronization.Files
 Imports Microsoft.VisualBasic.FileIO
-Imports myPractice.MPPresenter
+Imports vellaLix.MPPresenter
 
 Public Class FileSync
    Implements IDisposable
@@ -210,7 +210,7 @@ Public Class FileSync
 
             Dim username = $"{MPS.Domain}\" & user
             Dim password = pword
-            If md.ConnectToShare(NetworkLocationAndFolder, username, password) Then
+            If md.MapDrive(NetworkLocationAndFolder, username, password) Then
                Logger.fLog("Drive connected")
                Return True
             Else

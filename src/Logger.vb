@@ -1,5 +1,5 @@
 Imports System.IO
-Imports myPractice.MPPresenter
+Imports vellaLix.MPPresenter
 Imports Microsoft.VisualBasic.FileIO
 
 Module Logger
@@ -9,6 +9,8 @@ Module Logger
 
    Public Sub LoadLogger(MPS As MPSettings)
       _mPS = MPS
+      VerboseLoggingOn = MPS.VerboseLogging
+      VerboseLoggingOn = MPS.VerboseLogging
    End Sub
 
    Public Sub Log(message As String, Optional verboseMessage As Boolean = False)

@@ -108,6 +108,68 @@ Public Class GetChangesParameters
 End Class
 
 ''' <summary>
+''' Result of GetKnowledge: the batch size and knowledge of the service's provider, as the
+''' destination of a session.
+''' </summary>
+<Serializable()> _
+<DebuggerStepThrough()> _
+<System.CodeDom.Compiler.GeneratedCode("System.Runtime.Serialization", "4.0.0.0")> _
+<DataContract(Name:="SyncBatchParameters", [Namespace]:="http://schemas.datacontract.org/2004/07/MPWebSyncContract")> _
+Public Class SyncBatchParameters
+  Implements IExtensibleDataObject, INotifyPropertyChanged
+
+  <NonSerialized()> _
+  Private extensionDataField As ExtensionDataObject
+
+  <OptionalField()> _
+  Private BatchSizeField As UInteger
+
+  <OptionalField()> _
+  Private DestinationKnowledgeField As Microsoft.Synchronization.SyncKnowledge
+
+  Public Property ExtensionData() As ExtensionDataObject Implements IExtensibleDataObject.ExtensionData
+    Get
+      Return Me.extensionDataField
+    End Get
+    Set(ByVal value As ExtensionDataObject)
+      Me.extensionDataField = value
+    End Set
+  End Property
+
+  <DataMember()> _
+  Public Property BatchSize() As UInteger
+    Get
+      Return Me.BatchSizeField
+    End Get
+    Set(ByVal value As UInteger)
+      If Not Me.BatchSizeField.Equals(value) Then
+        Me.BatchSizeField = value
+        Me.RaisePropertyChanged("BatchSize")
+      End If
+    End Set
+  End Property
+
+  <DataMember()> _
+  Public Property DestinationKnowledge() As Microsoft.Synchronization.SyncKnowledge
+    Get
+      Return Me.DestinationKnowledgeField
+    End Get
+    Set(ByVal value As Microsoft.Synchronization.SyncKnowledge)
+      If Not Object.ReferenceEquals(Me.DestinationKnowledgeField, value) Then
+        Me.DestinationKnowledgeField = value
+        Me.RaisePropertyChanged("DestinationKnowledge")
+      End If
+    End Set
+  End Property
+
+  Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+
+  Protected Sub RaisePropertyChanged(ByVal propertyName As String)
+    RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
+  End Sub
+End Class
+
+''' <summary>
 ''' Fault detail sent by the service. It carries the message and inner exception as data members.
 ''' </summary>
 <Serializable()> _
