@@ -183,6 +183,9 @@ Public Class MPSync
 
         AppointmentsLastUpdated()
 
+        ' SyncNow stopped the appointment checks for the run; they start again here.
+        StartApptCheckTimer()
+
         _MainView.SyncCompleted()
 
 

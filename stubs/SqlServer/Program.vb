@@ -1,6 +1,7 @@
 ' Stand-in for SQL Server, which can't be had here: a console TDS server on 127.0.0.1 that hands the
-' SQL it gets to SQLite. Each catalog is one SQLite file in the data folder, made from the schema
-' file on first use; any login is let in; no TLS.
+' SQL it gets to SQLite. Each catalog is one SQLite file in the data folder, made on first use from
+' the schema file and, where one lies beside it, the catalog's own <catalog>.sql; any login is let
+' in; no TLS.
 ' Usage: SqlServer.exe <port> <data folder> <schema file>
 Imports System.Net
 Imports System.Net.Sockets
@@ -36,7 +37,8 @@ Module Program
             Dim connection As New SqliteConnection($"Data Source={file};Version=3;Default Timeout=30")
             connection.Open()
             If isNew Then
-                For Each statement In Statements(IO.File.ReadAllText(SchemaFile))
+                Dim seed = Path.Combine(Path.GetDirectoryName(SchemaFile), catalog & ".sql")
+                For Each statement In Statements(IO.File.ReadAllText(SchemaFile) & ";" & If(IO.File.Exists(seed), IO.File.ReadAllText(seed), ""))
                     Using cmd As New SqliteCommand(Translate(statement), connection)
                         cmd.ExecuteNonQuery()
                     End Using

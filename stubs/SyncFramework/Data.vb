@@ -137,7 +137,8 @@ Namespace Microsoft.Synchronization.Data.SqlServer
             For Each table In _tables
                 OnSyncProgress(New DbSyncProgressEventArgs(DbSyncStage.SelectingChanges, New DbSyncTableProgress(table)))
             Next
-            changeDataRetriever = New DbSyncContext()
+            ' No rows move, so there is no change data to retrieve.
+            changeDataRetriever = Nothing
             Return New ChangeBatch()
         End Function
 

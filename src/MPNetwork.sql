@@ -1,0 +1,2 @@
+CREATE TABLE scope_info(scope_name nvarchar(100) NOT NULL, table_name nvarchar(100) NOT NULL);
+INSERT INTO scope_info(scope_name, table_name) VALUES(N'Appointments', N'Appointments'), (N'Clients', N'Client'), (N'Consultations', N'Consultations'), (N'Notes', N'Notes'), (N'Referral', N'Referral'), (N'Maintenance', N'Maintenance'), (N'Invoices', N'Invoices'), (N'Other', N'Other'), (N'AuditLog', N'AuditLog');
