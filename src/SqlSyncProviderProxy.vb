@@ -1,4 +1,3 @@
-Imports System.ServiceModel
 Imports Microsoft.Synchronization
 Imports Microsoft.Synchronization.Data
 Imports vellaLix.MPPresenter
@@ -14,13 +13,16 @@ Public Class SqlSyncProviderProxy
 
     Private ReadOnly _client As New SqlSyncContractClient()
     Private ReadOnly _timeZone As String
+    Private _initialized As Boolean
 
     Public Sub New(scopeName As String, connectionString As String, timeZone As String, settings As MPSettings)
         _timeZone = timeZone
         Try
             _client.Initialize(scopeName, connectionString)
-        Catch ex As CommunicationException
-            ' The channel stays faulted, so the first call made through the proxy reports the failure.
+            _initialized = True
+        Catch ex As Exception
+            ' A service that can't be reached fails again on the first call made through the proxy,
+            ' which reports it.
         End Try
     End Sub
 
@@ -29,10 +31,11 @@ Public Class SqlSyncProviderProxy
     End Sub
 
     Public Sub CloseProxy()
+        If Not _initialized Then Return
         Try
             _client.Cleanup()
             _client.Close()
-        Catch ex As CommunicationException
+        Catch ex As Exception
             _client.Abort()
         End Try
     End Sub

@@ -1,6 +1,7 @@
 Imports vellaLix.MPPresenter
 
 ''' <summary>The database jobs over LAN: local and network databases are catalogs of the SQL Server stand-in.</summary>
+<Collection("StandIns")>
 Public Class LanSyncTests
 
     Private Shared Function Started(settings As MPSettings) As (Sync As MPSync, View As TestView)
@@ -16,8 +17,10 @@ Public Class LanSyncTests
         s.Sync.OnStart()
         Try
             Assert.True(SpinWait.SpinUntil(Function() {"Appointments need", "Appointments checked", "Appointment Count"}.Any(AddressOf s.View.Has), 30000), "no appointment check ran")
+            SpinWait.SpinUntil(Function() s.View.SyncRequired.HasValue, 2000)
             Return s.View
         Finally
+            If s.View.Has("Start Notes sync") Then s.View.Completed.Wait(30000)
             s.Sync.OnStop()
         End Try
     End Function

@@ -1,3 +1,4 @@
+<Collection("StandIns")>
 Public Class MainWindowTests
 
     <Fact>

@@ -1,5 +1,6 @@
 Imports vellaLix.MPPresenter
 
+<Collection("StandIns")>
 Public Class SettingsTests
 
     Private Shared Function Sample() As MPSettings

@@ -1,6 +1,14 @@
 Imports vellaLix.MPPresenter
 
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+''' <summary>Every test class is in this collection, so tests run one at a time with the stand-ins up.</summary>
+<CollectionDefinition("StandIns")>
+Public Class StandInsCollection
+    Implements ICollectionFixture(Of StandInsCollection), IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        StandIns.Stop()
+    End Sub
+End Class
 
 ''' <summary>
 ''' Starts the SQL Server and web sync service stand-ins once for all tests, and makes the settings,
@@ -19,10 +27,12 @@ Public Module StandIns
         If _sqlServer IsNot Nothing Then Return
         _sqlServer = Run("SqlServer", "14331", Path.Combine(Root, "data"), Path.Combine(Repo, "src", "schema.sql"))
         StartWebSync()
-        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub()
-                                                              _sqlServer.Kill()
-                                                              StopWebSync()
-                                                          End Sub
+    End Sub
+
+    Public Sub [Stop]()
+        If _sqlServer Is Nothing Then Return
+        _sqlServer.Kill()
+        StopWebSync()
     End Sub
 
     Public Sub StartWebSync()
@@ -37,7 +47,7 @@ Public Module StandIns
     ''' <summary>Starts a stand-in and waits for the line that says it listens.</summary>
     Private Function Run(name As String, ParamArray args As String()) As Process
         Dim exe = Path.Combine(Repo, "stubs", name, "bin", "Debug", "net48", name & ".exe")
-        Dim p = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {String.Join(" ", args.Select(Function(a) $"""{a}"""))}") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim p = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {String.Join(" ", args.Select(Function(a) $"""{a}"""))}") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
         p.StandardOutput.ReadLine()
         Return p
     End Function
