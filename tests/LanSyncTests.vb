@@ -84,7 +84,10 @@ Public Class LanSyncTests
         Assert.True(s.View.Completed.Wait(60000))
         Assert.True(s.View.Has("The scope 'Referral' does not exist"))
         Assert.True(s.View.Has("Sync Completed"))
-        Assert.Contains("Looking for changes on Local - Appointment Notes", LogText(settings, "Synclog"))
+        Dim log = LogText(settings, "Synclog")
+        Assert.Contains("Looking for changes on Local - Appointment Notes", log)
+        Assert.Contains("Scope summary: AuditLog", log)
+        Assert.False(s.View.Has("Total records updated"))
     End Sub
 
     <Fact>

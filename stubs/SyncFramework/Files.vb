@@ -152,7 +152,8 @@ Namespace Microsoft.Synchronization.Files
                 Dim target As New FileInfo(Path.Combine(_root, relativePath))
                 Dim change = ChangeType.Create
                 If target.Exists Then
-                    If source.LastWriteTimeUtc <= target.LastWriteTimeUtc Then Continue For
+                    ' To the second: a copy's write time may keep no finer part.
+                    If source.LastWriteTimeUtc.Ticks \ TimeSpan.TicksPerSecond <= target.LastWriteTimeUtc.Ticks \ TimeSpan.TicksPerSecond Then Continue For
                     change = ChangeType.Update
                 End If
 
