@@ -10,7 +10,6 @@ Module Logger
    Public Sub LoadLogger(MPS As MPSettings)
       _mPS = MPS
       VerboseLoggingOn = MPS.VerboseLogging
-      VerboseLoggingOn = MPS.VerboseLogging
    End Sub
 
    Public Sub Log(message As String, Optional verboseMessage As Boolean = False)

@@ -68,12 +68,12 @@ Public Class DocumentTests
     <Fact>
     Public Sub DocsNow_RunsDailyAtTheSetTime()
         Dim settings = NewSettings()
-        Dim due = Now.AddSeconds(61)
-        settings.DailyDocSyncTimeHour = due.Hour
-        settings.DailyDocSyncTimeMinute = due.Minute
         Put(Docs(settings, "local"), "daily.txt", "daily")
         Dim view As New TestView(settings)
         Dim sync As New MPSync(view)
+        Dim due = Now.AddSeconds(60)
+        settings.DailyDocSyncTimeHour = due.Hour
+        settings.DailyDocSyncTimeMinute = due.Minute
         sync.OnStart()
         Try
             Assert.True(view.FilesCompleted.Wait(90000))
