@@ -12,7 +12,6 @@ Namespace Microsoft.Synchronization.Files
         RecycleDeletedFiles = 2
         RecyclePreviousFileOnUpdates = 4
         RecycleConflictLoserFiles = 8
-        CompareFileStreams = 16
     End Enum
 
     Public Enum ChangeType
@@ -34,10 +33,8 @@ Namespace Microsoft.Synchronization.Files
 
     Public Class FileData
         Public Sub New(file As FileInfo)
-            Name = file.Name
             Size = file.Length
         End Sub
-        Public ReadOnly Property Name As String
         Public ReadOnly Property Size As Long
     End Class
 

@@ -17,7 +17,6 @@ Namespace Microsoft.Synchronization
         UploadingAndDownloading
         DownloadingAndUploading
         Canceling
-        Canceled
     End Enum
 
     Public Enum SyncProviderPosition
