@@ -34,6 +34,8 @@ Module Logger
             Log("New logfile created")
             bSuccess = True
          Catch ex As Exception
+            ' Only a name already taken is tried again, under the next number.
+            If Not My.Computer.FileSystem.FileExists($"{sl}_{counter}.txt") Then Exit While
             counter += 1
          End Try
       End While
@@ -47,6 +49,7 @@ Module Logger
             fLog("New logfile created")
             bSuccess = True
          Catch ex As Exception
+            If Not My.Computer.FileSystem.FileExists($"{fsl}_{counter}.txt") Then Exit While
             counter += 1
          End Try
       End While

@@ -57,6 +57,8 @@ Module Logger
                 Log("New logfile created")
                 complete = True
             Catch ex As Exception
+                ' Only a name already taken is tried again, under the next number.
+                If Not File.Exists($"{sl}_{i}.txt") Then Exit Do
                 i += 1
             End Try
         Loop
@@ -70,6 +72,7 @@ Module Logger
                 fLog("New logfile created")
                 complete = True
             Catch ex As Exception
+                If Not File.Exists($"{fsl}_{i}.txt") Then Exit Do
                 i += 1
             End Try
         Loop
