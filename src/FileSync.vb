@@ -131,7 +131,9 @@ Public Class FileSync
       End If
 
       If Not Directory.Exists(localStorage) Then
-         fileLog(String.Format("Local folder not available or not selected - {0}. Please check Options.", localStorage))
+         FileSyncMsg = String.Format("Local folder not available or not selected - {0}. Please check Options.", localStorage)
+         FileSyncResult = False
+         fileLog(FileSyncMsg)
          Exit Sub
       End If
 
@@ -142,7 +144,9 @@ Public Class FileSync
       End If
 
       If Not Directory.Exists(networkRootPath) Then
-         fileLog("Network folder not available. Please check Options.")
+         FileSyncMsg = "Network folder not available. Please check Options."
+         FileSyncResult = False
+         fileLog(FileSyncMsg)
          Exit Sub
       End If
 
@@ -234,7 +238,7 @@ Public Class FileSync
          ' on-the-fly by the FileSyncProvider.
 
          If Network Then
-            provider = New FileSyncProvider(replicaRootPath, filter, options, MPS.LocalDocumentFolder, My.Computer.Name & ".metadata", MPS.LocalDocumentFolder, Nothing)
+            provider = New FileSyncProvider(replicaRootPath, filter, options, localRootPath, My.Computer.Name & ".metadata", localRootPath, Nothing)
             AddHandler provider.DetectedChanges, AddressOf OnDetectedChangesTarget
          Else
             provider = New FileSyncProvider(replicaRootPath, filter, options)
@@ -296,7 +300,7 @@ Public Class FileSync
          agent = New SyncOrchestrator()
          agent.LocalProvider = sourceProvider
          agent.RemoteProvider = targetProvider
-         agent.Direction = SyncDirectionOrder.UploadAndDownload
+         agent.Direction = SyncDirectionOrder.Upload
          AddHandler agent.StateChanged, AddressOf OnSyncAgentStateChanged
          AddHandler agent.SessionProgress, AddressOf OnSyncAgentSessionProgress
 

@@ -171,7 +171,9 @@ Public Class FileSync
         End If
 
         If Directory.Exists(localStorage) = False Then
-            Me.fileLog(String.Format("Local folder not available or not selected - {0}. Please check Options.", localStorage))
+            FileSyncMsg = String.Format("Local folder not available or not selected - {0}. Please check Options.", localStorage)
+            FileSyncResult = False
+            Me.fileLog(FileSyncMsg)
             Return
         End If
         If MPSettings.SyncTransport = "WEB" Then
@@ -182,7 +184,9 @@ Public Class FileSync
 
 
         If Directory.Exists(replicaBPath) = False Then
-            Me.fileLog("Network folder not available. Please check Options.")
+            FileSyncMsg = "Network folder not available. Please check Options."
+            FileSyncResult = False
+            Me.fileLog(FileSyncMsg)
             Return
         End If
         Try
@@ -213,7 +217,7 @@ Public Class FileSync
 
             DetectChangesOnFileSystemReplica(replicaBPath, dirSyncFilter, dirSyncOptions, True)
 
-            'First we need to send all the files that are TOMBSTONED from server/application to the local machine
+            'First we need to send all the files that are TOMBSTONED from the local machine to server/application
 
             uploadStatistics = SyncFileSystemReplicaOneWay(replicaAPath, replicaBPath, dirSyncFilter, dirSyncOptions, True)
 
@@ -350,7 +354,7 @@ Public Class FileSync
             agent.LocalProvider = sourceProvider
             agent.RemoteProvider = targetProvider
 
-            agent.Direction = SyncDirectionOrder.Download
+            agent.Direction = SyncDirectionOrder.Upload
 
             ' Provide callback for progress changed
             AddHandler agent.StateChanged, AddressOf OnSyncAgentStateChanged

@@ -58,8 +58,10 @@ Public Class DocumentTests
         settings.FileUploadOnly = True
         settings.UsePersonalClientLayout = 0
         Put(Docs(settings, "local"), "PracticeClientDetailsLayout.xml", "<layout/>")
+        Put(Docs(settings, "network"), "network only.doc", "stays on the network")
         Dim view = SyncDocs(settings)
         Assert.Equal("<layout/>", File.ReadAllText(Path.Combine(Docs(settings, "network"), "PracticeClientDetailsLayout.xml")))
+        Assert.False(File.Exists(Path.Combine(Docs(settings, "local"), "network only.doc")))
         Dim log = LogText(settings, "FileSynclog")
         Assert.DoesNotContain("network > local", log)
         Assert.DoesNotContain("copy error", log)
@@ -96,8 +98,13 @@ Public Class DocumentTests
         Assert.Contains("File Sync aborted Local and Remote Document folders are the same", LogText(same, "FileSynclog"))
 
         Dim missing = NewSettings()
+        Dim view As New TestView(missing)
+        Dim sync As New MPSync(view)
+        sync.SyncDocs()
+        Assert.True(view.Saw("File Sync completed successfully"))
         Directory.Delete(Docs(missing, "network"))
-        SyncDocs(missing)
+        sync.SyncDocs()
+        Assert.True(view.Saw("Network folder not available. Please check Options."))
         Assert.Contains("Network folder not available. Please check Options.", LogText(missing, "FileSynclog"))
     End Sub
 
