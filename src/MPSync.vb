@@ -408,6 +408,8 @@ Public Class MPSync
             ' failure, so two failed reads compare equal.
             Return Nothing
 
+        Finally
+            cm.Connection.Close()
         End Try
 
     End Function
@@ -427,6 +429,8 @@ Public Class MPSync
         Catch
             ' -1 marks a failed read. Callers treat it as unknown rather than as a count.
             Return -1
+        Finally
+            cm.Connection.Close()
         End Try
 
     End Function
@@ -445,6 +449,8 @@ Public Class MPSync
 
         Catch
             Return -1
+        Finally
+            cm.Connection.Close()
         End Try
 
     End Function
@@ -484,8 +490,12 @@ Public Class MPSync
                 CreateSyncMaster()
             End If
 
-            'Exit if we can't connect to the database
-            If Not sm.CanConnectToLocalDatabase() Then Exit Sub
+            'Exit if we can't connect to the database. No sync runs to start the appointment checks
+            'again after SyncNow, so they start here.
+            If Not sm.CanConnectToLocalDatabase() Then
+                StartApptCheckTimer()
+                Exit Sub
+            End If
         End If
 
         ' The flag is set before the worker starts, so a second call that arrives meanwhile is
@@ -1064,8 +1074,9 @@ Public Class MPSync
                 }
                 Dim ScopeName As String = localProvider.ScopeName
 
-                ' The loop repeats on every SqlException with no limit or delay. Any other
-                ' exception type leaves the loop and reaches the Catch in SyncMasterProcess.
+                ' The loop repeats on a SqlException up to three times. A further one, or any other
+                ' exception type, leaves the loop and reaches the Catch in SyncMasterProcess.
+                Dim retries As Integer = 0
                 Do While True
                     Try
 
@@ -1101,8 +1112,9 @@ Public Class MPSync
 
                         Exit Do
 
-                    Catch ex1 As SqlException
+                    Catch ex1 As SqlException When retries < 3
 
+                        retries += 1
                         _syncView.DLog($"Error checking if Scope Exists - Retry - {CurrentScope.ToString}")
 
                         Continue Do
@@ -1317,8 +1329,14 @@ Public Class MPSync
 
                     ' Over WEB a new proxy is opened and closed for each call.
                     Dim remoteProxy = New SqlSyncProviderProxy("Appointments", GetNetworkConnectionString(), TimeZoneInfo.Local.ToSerializedString, MPSync._MPSettings)
-                    result = remoteProxy.LastAppointmentUpdate
-                    remoteProxy.CloseProxy()
+                    Try
+                        result = remoteProxy.LastAppointmentUpdate
+                    Catch ex As Exception
+                        _syncView.DLog("Connection to server Failed")
+                        result = DateTime.MinValue
+                    Finally
+                        remoteProxy.CloseProxy()
+                    End Try
 
             End Select
 
@@ -1351,8 +1369,14 @@ Public Class MPSync
                 Case "WEB" 'via proxy
 
                     Dim remoteProxy = New SqlSyncProviderProxy("Appointments", GetNetworkConnectionString(), TimeZoneInfo.Local.ToSerializedString, MPSync._MPSettings)
-                    result = remoteProxy.AppointmentCount
-                    remoteProxy.CloseProxy()
+                    Try
+                        result = remoteProxy.AppointmentCount
+                    Catch ex As Exception
+                        _syncView.DLog("Connection to server Failed")
+                        result = -1
+                    Finally
+                        remoteProxy.CloseProxy()
+                    End Try
 
             End Select
 
@@ -1387,8 +1411,14 @@ Public Class MPSync
                 Case "WEB" 'via proxy
 
                     Dim remoteProxy = New SqlSyncProviderProxy("Notes", GetNetworkConnectionString(), TimeZoneInfo.Local.ToSerializedString, MPSync._MPSettings)
-                    result = remoteProxy.NotesCount
-                    remoteProxy.CloseProxy()
+                    Try
+                        result = remoteProxy.NotesCount
+                    Catch ex As Exception
+                        _syncView.DLog("Connection to server Failed")
+                        result = -1
+                    Finally
+                        remoteProxy.CloseProxy()
+                    End Try
 
             End Select
 

@@ -74,7 +74,7 @@ Public Class LanSyncTests
     End Sub
 
     <Fact>
-    Public Sub SyncNow_ScopeMissingOnTheNetwork_IsLogged_AndTheRunGoesOn()
+    Public Sub SyncNow_ScopeMissingOrNetworkDown_IsLogged_AndTheRunGoesOn()
         Dim settings = NewSettings()
         settings.VerboseLogging = True
         settings.NetworkDBName = "Partial" & settings.LocalDBName
@@ -88,17 +88,28 @@ Public Class LanSyncTests
         Assert.Contains("Looking for changes on Local - Appointment Notes", log)
         Assert.Contains("Scope summary: AuditLog", log)
         Assert.False(s.View.Has("Total records updated"))
+
+        Dim down = NewSettings()
+        down.NetworkSQLServer = "127.0.0.1,1"
+        Dim d = Started(down)
+        d.Sync.SyncNow(False)
+        Assert.True(d.View.Completed.Wait(60000))
+        Assert.Equal(3, d.View.Messages.Where(Function(m) m = "Error checking if Scope Exists - Retry - AuditLog").Count())
     End Sub
 
     <Fact>
-    Public Sub SyncNow_WithoutLocalDatabase_DoesNotSync()
+    Public Sub SyncNow_WithoutLocalDatabase_DoesNotSync_AndTheChecksGoOn()
         Dim settings = NewSettings()
         settings.LocalSQLServer = "127.0.0.1,1"
         Dim s = Started(settings)
+        s.Sync.OnStart()
+        s.View.NextApptCheckStartTime = Nothing
         s.Sync.SyncNow(False)
         Assert.True(s.View.Has("Failed Connection to local db"))
         Assert.False(s.View.Completed.Wait(2000))
         Assert.False(s.View.SyncInProgress)
+        Assert.NotEqual(Nothing, s.View.NextApptCheckStartTime)
+        s.Sync.OnStop()
     End Sub
 
     <Theory>

@@ -41,8 +41,9 @@ Public Class WebSyncTests
     End Sub
 
     <Fact>
-    Public Sub CanConnectToWebSyncDB_IsFalseWhileTheServiceIsDown()
-        Dim view As New TestView(NewSettings("WEB"))
+    Public Sub ServiceDown_CanConnectToWebSyncDBIsFalse_AndTheChecksReportItAndGoOn()
+        Dim settings = NewSettings("WEB")
+        Dim view As New TestView(settings)
         Dim sync As New MPSync(view)
         sync.CreateSyncMaster()
         Assert.True(sync.CanConnectToWebSyncDB())
@@ -50,6 +51,13 @@ Public Class WebSyncTests
         Try
             Assert.False(sync.CanConnectToWebSyncDB())
             Assert.True(view.Has("Connection to server Failed"))
+
+            settings.ApptCheckFreq = 1
+            sync.OnStart()
+            Assert.True(view.Saw("Could not get Remote Note Count"))
+            Assert.True(view.Saw("Could not get Remote Appointment Count"))
+            Assert.True(view.Saw("skipping Appointment Book check"))
+            sync.OnStop()
         Finally
             StartWebSync()
         End Try
