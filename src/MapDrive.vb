@@ -13,7 +13,7 @@ Public Class MapDrive
   Public Shared Function WNetCancelConnection2(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpName As String, ByVal dwFlags As Integer, ByVal fForce As Integer) As Integer
   End Function
   <System.Runtime.InteropServices.DllImportAttribute("shlwapi", EntryPoint:="PathIsNetworkPathA", CharSet:=CharSet.Ansi, SetLastError:=True, ExactSpelling:=True)> _
-  Private Shared Function PathIsNetworkPath(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef pszPath As String) As Long
+  Private Shared Function PathIsNetworkPath(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef pszPath As String) As Integer
   End Function
   Public Structure NETRESOURCE
     Public dwScope As Integer

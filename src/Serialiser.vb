@@ -9,11 +9,11 @@ Public Class Serialiser
     ''' type it holds to be marked serializable.
     ''' </summary>
     Public Shared Sub SerializeObject(ByVal filename As String, ByVal ObjectToSerialize As MPSettings)
-        Dim stream As Stream = File.Open(filename, FileMode.Create)
-        Dim bFormatter As New BinaryFormatter()
+        Using stream As Stream = File.Open(filename, FileMode.Create)
+            Dim bFormatter As New BinaryFormatter()
 
-        bFormatter.Serialize(stream, ObjectToSerialize)
-        stream.Close()
+            bFormatter.Serialize(stream, ObjectToSerialize)
+        End Using
     End Sub
 
     ''' <summary>
@@ -21,12 +21,12 @@ Public Class Serialiser
     ''' the CType cast fails.
     ''' </summary>
     Public Shared Function DeSerializeObject(ByVal filename As String) As MPSettings
-        Dim stream As Stream = File.Open(filename, FileMode.Open)
-        Dim bFormatter As New BinaryFormatter()
-
         Dim ObjectToSerialize As MPSettings
-        ObjectToSerialize = CType(bFormatter.Deserialize(stream), MPSettings)
-        stream.Close()
+        Using stream As Stream = File.Open(filename, FileMode.Open)
+            Dim bFormatter As New BinaryFormatter()
+
+            ObjectToSerialize = CType(bFormatter.Deserialize(stream), MPSettings)
+        End Using
 
         DeSerializeObject = ObjectToSerialize
     End Function

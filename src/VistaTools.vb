@@ -28,8 +28,9 @@ Public Class VistaTools
     End Function
 
     ''' <summary>
-    ''' Clears the file first, then appends one "Name|value" line for each readable property. Null
-    ''' values write no line, so reading back leaves those properties unchanged.
+    ''' Clears the file first, then appends one "Name|value" line for each readable property, the
+    ''' value in quotes with its own quotes doubled, so that a delimiter or line break in it reads
+    ''' back. Null values write no line, so reading back leaves those properties unchanged.
     ''' </summary>
     Public Shared Sub SaveMPUpdateData(ByVal settings As MPSettings)
         DeleteFile()
@@ -43,7 +44,7 @@ Public Class VistaTools
                 Dim val = CallByName(settings, prop.Name, CallType.Get)
                 If (Not IsNothing(val)) Then
                     My.Computer.FileSystem.WriteAllText(_mpSettingsFile,
-                                                        String.Format("{0}|{1}{2}", prop.Name, val,
+                                                        String.Format("{0}|""{1}""{2}", prop.Name, val.ToString().Replace("""", """"""),
                                                         System.Environment.NewLine), True)
                 End If
             Catch ex As MissingMemberException
