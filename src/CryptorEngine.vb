@@ -12,15 +12,15 @@ Public Class CryptorEngine
       Dim keyArray As Byte()
       Dim toEncryptArray As Byte() = UTF8Encoding.UTF8.GetBytes(toEncrypt)
 
-      Dim m_resentSecurtityKey As String = My.Resources.sk
+      Dim key As String = My.Resources.sk
 
       If useHashing Then
          Dim hashmd5 As New MD5CryptoServiceProvider
-         keyArray = hashmd5.ComputeHash(UTF8Encoding.UTF8.GetBytes(m_resentSecurtityKey))
+         keyArray = hashmd5.ComputeHash(UTF8Encoding.UTF8.GetBytes(key))
 
          hashmd5.Clear()
       Else
-         keyArray = UTF8Encoding.UTF8.GetBytes(m_resentSecurtityKey)
+         keyArray = UTF8Encoding.UTF8.GetBytes(key)
       End If
 
       Dim tdes As New TripleDESCryptoServiceProvider
@@ -46,14 +46,14 @@ Public Class CryptorEngine
 
       Dim keyArray As Byte()
 
-      Dim m_resentSecurtityKey As String = My.Resources.sk
+      Dim key As String = My.Resources.sk
       If useHashing Then
          Dim hashmd5 As New MD5CryptoServiceProvider
-         keyArray = hashmd5.ComputeHash(UTF8Encoding.UTF8.GetBytes(m_resentSecurtityKey))
+         keyArray = hashmd5.ComputeHash(UTF8Encoding.UTF8.GetBytes(key))
 
          hashmd5.Clear()
       Else
-         keyArray = UTF8Encoding.UTF8.GetBytes(m_resentSecurtityKey)
+         keyArray = UTF8Encoding.UTF8.GetBytes(key)
       End If
       Dim tdes As New TripleDESCryptoServiceProvider
       tdes.Key = keyArray

@@ -188,11 +188,11 @@ Public Class FileSync
          FileSyncMsg = "File Sync completed successfully"
          FileSyncResult = True
 
-      Catch ex2 As Exception
+      Catch ex As Exception
          filesyncInProgress = False
-         FileSyncMsg = "Sync Failed - Error: " + ex2.Message
+         FileSyncMsg = "Sync Failed - Error: " + ex.Message
          FileSyncResult = False
-         fileLog($"{vbLf}Exception from File Sync Provider:{vbLf}{ex2.Message}")
+         fileLog($"{vbLf}Exception from File Sync Provider:{vbLf}{ex.Message}")
       End Try
    End Sub
 
@@ -209,12 +209,7 @@ Public Class FileSync
          Dim md As New MapDrive()
 
          Try
-            Dim user As String = MPS.SyncU
-            Dim pword As String = MPS.SyncP
-
-            Dim username = $"{MPS.Domain}\" & user
-            Dim password = pword
-            If md.MapDrive(NetworkLocationAndFolder, username, password) Then
+            If md.MapDrive(NetworkLocationAndFolder, $"{MPS.Domain}\{MPS.SyncU}", MPS.SyncP) Then
                Logger.fLog("Drive connected")
                Return True
             Else
@@ -269,20 +264,20 @@ Public Class FileSync
 
    Function SyncFileSystemReplicaOneWay(sourceReplicaRootPath As String, destinationReplicaRootPath As String, filter As FileSyncScopeFilter, options As FileSyncOptions, Local As Boolean) As SyncOperationStatistics
       Try
-         Dim MachineName As String = My.Computer.Name & ".metadata"
+         Dim metadataFileName As String = My.Computer.Name & ".metadata"
          ' Instantiate file sync providers for the source and destination.
          If Local Then
             _target = "Server"
             _source = "Client"
 
             sourceProvider = New FileSyncProvider(sourceReplicaRootPath, filter, options)
-            targetProvider = New FileSyncProvider(destinationReplicaRootPath, filter, options, sourceReplicaRootPath, MachineName, sourceReplicaRootPath, Nothing)
+            targetProvider = New FileSyncProvider(destinationReplicaRootPath, filter, options, sourceReplicaRootPath, metadataFileName, sourceReplicaRootPath, Nothing)
             fileLog("Synchronizing changes to : " & destinationReplicaRootPath)
          Else
             _target = "Client"
             _source = "Server"
 
-            sourceProvider = New FileSyncProvider(destinationReplicaRootPath, filter, options, sourceReplicaRootPath, MachineName, sourceReplicaRootPath, Nothing)
+            sourceProvider = New FileSyncProvider(destinationReplicaRootPath, filter, options, sourceReplicaRootPath, metadataFileName, sourceReplicaRootPath, Nothing)
             targetProvider = New FileSyncProvider(sourceReplicaRootPath, filter, options)
             fileLog("Synchronizing changes to : " & sourceReplicaRootPath)
          End If

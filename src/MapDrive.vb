@@ -32,14 +32,14 @@ Public Class MapDrive
   ''' callers cannot tell the causes apart.
   ''' </summary>
   Public Function MapDrive(ByVal UNCPath As String, ByVal user As String, ByVal pass As String) As Boolean
-    Dim nr As NETRESOURCE = New NETRESOURCE(), x As String = user, y As String = pass
+    Dim nr As NETRESOURCE = New NETRESOURCE()
     Dim iRes As Integer
     nr.lpRemoteName = UNCPath
     ' An empty local name makes a connection to the share without assigning a drive letter.
     nr.lpLocalName = ""
     nr.dwType = RESOURCETYPE_DISK
     ' The password comes before the user name, following the API's parameter order.
-    iRes = WNetAddConnection2(nr, y, x, 0)
+    iRes = WNetAddConnection2(nr, pass, user, 0)
     Select Case iRes
       Case 0
         Return True
@@ -65,7 +65,7 @@ Public Class MapDrive
     Dim sName As String = DriveLetter & ":"
     Dim iRes As Integer
     ' Flags 0 leaves the stored profile unchanged. fForce 1 disconnects even when files are open.
-    iRes = WNetCancelConnection2(sName, 0, 1)
+    iRes = WNetCancelConnection2(sName, 0, ForceDisconnect)
     If iRes = 0 Then
       Return True
     Else
@@ -75,9 +75,7 @@ Public Class MapDrive
   Public ReadOnly Property MappedDrives() As String()
     Get
       Dim alNetwork As ArrayList = New ArrayList()
-      Dim arrDrives As String()
-      arrDrives = Directory.GetLogicalDrives
-      For Each sDrive As String In arrDrives
+      For Each sDrive As String In Directory.GetLogicalDrives
         ' Any nonzero result counts as a network path. Entries keep the form returned by
         ' GetLogicalDrives, for example "Z:\".
         If PathIsNetworkPath(sDrive) Then

@@ -21,13 +21,10 @@ Public Class Serialiser
     ''' the CType cast fails.
     ''' </summary>
     Public Shared Function DeSerializeObject(ByVal filename As String) As MPSettings
-        Dim ObjectToSerialize As MPSettings
         Using stream As Stream = File.Open(filename, FileMode.Open)
             Dim bFormatter As New BinaryFormatter()
 
-            ObjectToSerialize = CType(bFormatter.Deserialize(stream), MPSettings)
+            Return CType(bFormatter.Deserialize(stream), MPSettings)
         End Using
-
-        DeSerializeObject = ObjectToSerialize
     End Function
 End Class

@@ -4,15 +4,7 @@ Imports vellaLix.MPPresenter
 Imports System.Reflection
 
 Public Class VistaTools
-    Private Shared _Auto As Boolean
-    Public Shared Property Auto() As Boolean
-        Get
-            Return _Auto
-        End Get
-        Set(ByVal value As Boolean)
-            _Auto = value
-        End Set
-    End Property
+    Public Shared Property Auto As Boolean
     ''' <summary>
     ''' This one fixed path in the user's temp folder is shared by save, read and delete, so every
     ''' caller reads the most recent save.
@@ -64,14 +56,12 @@ Public Class VistaTools
     ''' type.
     ''' </summary>
     Public Shared Function ReadMPUpdateData(ByVal settings As MPSettings) As MPSettings
-        Dim fileName As String = _mpSettingsFile
         Dim currentRow As String()
 
-        Using reader As New TextFieldParser(fileName)
+        Using reader As New TextFieldParser(_mpSettingsFile)
             reader.SetDelimiters("|")
             While Not reader.EndOfData
                 currentRow = reader.ReadFields()
-                Dim currentField = currentRow(0)
                 Try
                     ' A name with no settable property on MPSettings is ignored, so the rest of
                     ' the file still loads.
