@@ -7,8 +7,6 @@ Imports Microsoft.Synchronization.Data.SqlServer
 Imports System.Text.RegularExpressions
 Imports vellaLix.MPPresenter
 
-
-<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Public Class MPSync
 
 #Region "Properties & Global Variables"
@@ -145,7 +143,6 @@ Public Class MPSync
 
     Friend Sub OnStop()
 
-#Disable Warning BC42016
         ' The timers may be Nothing at this point. Appt_tmr is cleared during every check and by
         ' SyncNow, and the Catch absorbs the resulting error.
         Try
@@ -154,16 +151,13 @@ Public Class MPSync
         Catch ex As Exception
             DLog("ERR: stopping Docs Timer", True)
         End Try
-#Enable Warning BC42016
 
-#Disable Warning BC42016
         Try
             Appt_tmr.Stop()
             Appt_tmr = Nothing
         Catch ex As Exception
             DLog("ERR: stopping Appt Timer", True)
         End Try
-#Enable Warning BC42016
 
         DLog("Service stopped", False)
 
@@ -619,10 +613,8 @@ Public Class MPSync
         ' run until this point.
         fs.filesyncInProgress = False
 
-        Dim fsMsg = fs.FileSyncMsg
-        Dim fsResult = fs.FileSyncResult
-        DLog(fsMsg)
-        RaiseEvent FileSyncCompleted(fsMsg, fsResult)
+        DLog(fs.FileSyncMsg)
+        RaiseEvent FileSyncCompleted(fs.FileSyncMsg, fs.FileSyncResult)
 
         ' This pairs with the AddHandler in SyncFiles, so each file sync attaches the view's
         ' handler once and removes it after raising. Without it, repeated runs would notify the
@@ -773,15 +765,7 @@ Public Class MPSync
 #End Region
 
         Public Property CurrentScope As Scope
-            Get
-                Return _CurrentScope
-            End Get
-            Set(value As Scope)
-                _CurrentScope = value
-            End Set
-        End Property
 
-        Private _CurrentScope As Scope
 #Region "Methods"
 
 #Region "Private - Create Providers"
@@ -932,13 +916,6 @@ Public Class MPSync
 
                     RecordSyncSummary(_syncStats)
 
-                Else
-
-                    Select Case _orchestrator.State
-
-                    End Select
-
-
                 End If
 
             Catch ex As Exception
@@ -1068,7 +1045,7 @@ Public Class MPSync
         Private Sub CheckIfSQLProviderNeedsSchema(localProvider As SqlServer.SqlSyncProvider)
 
             If Not IsNothing(localProvider) Then
-                Dim DataForServerConnection As SqlConnection = DirectCast(localProvider.Connection, SqlConnection)
+                Dim localConnection As SqlConnection = DirectCast(localProvider.Connection, SqlConnection)
                 Dim provisioning As New SqlServer.SqlSyncScopeProvisioning() With {
                     .ObjectSchema = "dbo"
                 }
@@ -1082,7 +1059,7 @@ Public Class MPSync
 
                         ' A missing local scope is provisioned from the remote side's description:
                         ' from the network database over LAN, or from the proxy over WEB.
-                        If Not provisioning.ScopeExists(ScopeName, DataForServerConnection) Then
+                        If Not provisioning.ScopeExists(ScopeName, localConnection) Then
 
                             _syncView.DLog("AfterSetCredentials - ScopeName: " & ScopeName, True)
 
@@ -1104,7 +1081,7 @@ Public Class MPSync
 
                             _syncView.DLog("PostPopulateScope - ScopeName: " & ScopeName, True)
 
-                            provisioning.Apply(DataForServerConnection)
+                            provisioning.Apply(localConnection)
 
                             _syncView.DLog("Post Apply Scope - ScopeName: " & ScopeName, True)
 
@@ -1112,7 +1089,7 @@ Public Class MPSync
 
                         Exit Do
 
-                    Catch ex1 As SqlException When retries < 3
+                    Catch ex As SqlException When retries < 3
 
                         retries += 1
                         _syncView.DLog($"Error checking if Scope Exists - Retry - {CurrentScope.ToString}")
@@ -1163,15 +1140,6 @@ Public Class MPSync
 #Region "Event Handlers"
 
         Public Property CurrentSyncTable As String
-            Get
-                Return _CurrentSyncTable
-            End Get
-            Set(value As String)
-                _CurrentSyncTable = value
-            End Set
-        End Property
-
-        Private _CurrentSyncTable As String
 
         Private _currentSyncStage As DbSyncStage = 0
 
@@ -1286,10 +1254,7 @@ Public Class MPSync
 
         Friend Shared Function GetLocalDBCommand() As IDbCommand
 
-            Dim dbCmd As New SqlCommand()
-            Dim dbConn = New SqlConnection With {.ConnectionString = GetLocalConnectionString()}
-            dbCmd.Connection = dbConn
-            Return dbCmd
+            Return New SqlCommand() With {.Connection = New SqlConnection(GetLocalConnectionString())}
 
         End Function
 

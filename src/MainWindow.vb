@@ -25,8 +25,6 @@ Public Class MainWindow
     Private ReadOnly _settings As MPSettings
     Private _sync As MPSync
     Private _nextApptCheckStartTime As DateTime
-    Private _nextFullSyncStartTime As DateTime
-    Private _syncInProgress As Boolean
 
     Public Sub New(settings As MPSettings)
         _settings = settings
@@ -97,22 +95,8 @@ Public Class MainWindow
     End Property
 
     Public Property NextFullSyncStartTime As DateTime Implements ISyncView.NextFullSyncStartTime
-        Get
-            Return _nextFullSyncStartTime
-        End Get
-        Set(value As DateTime)
-            _nextFullSyncStartTime = value
-        End Set
-    End Property
 
     Public Property SyncInProgress As Boolean Implements ISyncView.SyncInProgress
-        Get
-            Return _syncInProgress
-        End Get
-        Set(value As Boolean)
-            _syncInProgress = value
-        End Set
-    End Property
 
     Public ReadOnly Property IsOnline As Boolean Implements ISyncView.IsOnline
         Get
